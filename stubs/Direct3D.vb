@@ -26,7 +26,8 @@ Namespace Direct3D
 
         ' A triangle list.
         Public Sub DrawTriangles(Ecken() As Vector3)
-            Dim P = Ecken.Select(Function(E) Vector3.Transform(E, World * View)).ToArray
+            Dim M = World * View
+            Dim P = Ecken.Select(Function(E) Vector3.Transform(E, M)).ToArray
             Using Stift As New Pen(Texture.GetPixel(0, 0))
                 For i = 0 To P.Length - 3 Step 3
                     For k = 0 To 2
