@@ -45,9 +45,9 @@ Public Module mWinMain
                 ' Each rectangle takes six slots starting at Num, so Num must advance by six after
                 ' every call.
                 Num += 6
-                Wert1 += CSng(0.5)
+                Wert1 += 0.5F
             Next x
-            Wert2 += CSng(0.5)
+            Wert2 += 0.5F
         Next y
 
     End Sub
@@ -64,9 +64,9 @@ Public Module mWinMain
             For x As Integer = 1 To 5
                 MYMK3D.MYDX.MakePlattformRechteck(Wert1, 1, Wert2, 0.5, 0.5, ArrayBuffer, Num, True)
                 Num += 6
-                Wert1 += CSng(0.5)
+                Wert1 += 0.5F
             Next x
-            Wert2 += CSng(0.5)
+            Wert2 += 0.5F
         Next y
 
     End Sub
@@ -82,7 +82,7 @@ Public Module mWinMain
         For y As Integer = 1 To 10
             MYMK3D.MYDX.MakeSeitenRechteck(Wert1, 0, Wert2, 0.5, 1, ArrayBuffer, Num, False)
             Num += 6
-            Wert2 += CSng(0.5)
+            Wert2 += 0.5F
         Next y
 
     End Sub
@@ -97,7 +97,7 @@ Public Module mWinMain
         For y As Integer = 1 To 10
             MYMK3D.MYDX.MakeSeitenRechteck(Wert1, 0, Wert2, 0.5, 1, ArrayBuffer, Num, True)
             Num += 6
-            Wert2 += CSng(0.5)
+            Wert2 += 0.5F
         Next y
 
     End Sub
@@ -113,7 +113,7 @@ Public Module mWinMain
         For y As Integer = 1 To 5
             MYMK3D.MYDX.MakeBeschlagRechteck(Wert1, Wert2, 5, 0.5, 1, ArrayBuffer, Num, False)
             Num += 6
-            Wert1 += CSng(0.5)
+            Wert1 += 0.5F
         Next y
 
     End Sub
@@ -128,7 +128,7 @@ Public Module mWinMain
         For y As Integer = 1 To 5
             MYMK3D.MYDX.MakeBeschlagRechteck(Wert1, Wert2, 0, 0.5, 1, ArrayBuffer, Num, True)
             Num += 6
-            Wert1 += CSng(0.5)
+            Wert1 += 0.5F
         Next y
 
     End Sub
@@ -234,7 +234,7 @@ Public Module mWinMain
                 If Dreher >= 360 Then
                     Dreher = 0
                 Else
-                    Dreher += CShort(1)
+                    Dreher += 1S
                 End If
 
                 MYMK3D.MYDX.DrawMesh(0, MYMK3D.MYDX.MakeVector(1.25, 0, 3), MYMK3D.MYDX.MakeVector(0.3, 0.3, 0.3), 0, Dreher, 0)
