@@ -31,104 +31,104 @@ Public Module mWinMain
     ''' </summary>
     Private Sub MakeFußBoden()
 
-        Dim Wert1 As Single     '+ X Welt
-        Dim Wert2 As Single     '+ Z Welt
+        Dim WeltX As Single
+        Dim WeltZ As Single
 
-        Wert2 = 0
+        WeltZ = 0
 
         ' A 5 × 10 grid of 0.5 tiles spans X 0 to 2.5 and Z 0 to 5, which is the room's floor
         ' area.
         For y As Integer = 1 To 10
-            Wert1 = 0
+            WeltX = 0
             For x As Integer = 1 To 5
-                MYMK3D.MYDX.MakePlattformRechteck(Wert1, 0, Wert2, 0.5, 0.5, ArrayBuffer, Num, False)
+                MYMK3D.MYDX.MakePlattformRechteck(WeltX, 0, WeltZ, 0.5, 0.5, ArrayBuffer, Num, False)
                 ' Each rectangle takes six slots starting at Num, so Num must advance by six after
                 ' every call.
                 Num += 6
-                Wert1 += 0.5F
+                WeltX += 0.5F
             Next x
-            Wert2 += 0.5F
+            WeltZ += 0.5F
         Next y
 
     End Sub
 
     Private Sub MakeDecke()
 
-        Dim Wert1 As Single     '+ X Welt
-        Dim Wert2 As Single     '+ Z Welt
+        Dim WeltX As Single
+        Dim WeltZ As Single
 
-        Wert2 = 0
+        WeltZ = 0
 
         For y As Integer = 1 To 10
-            Wert1 = 0
+            WeltX = 0
             For x As Integer = 1 To 5
-                MYMK3D.MYDX.MakePlattformRechteck(Wert1, 1, Wert2, 0.5, 0.5, ArrayBuffer, Num, True)
+                MYMK3D.MYDX.MakePlattformRechteck(WeltX, 1, WeltZ, 0.5, 0.5, ArrayBuffer, Num, True)
                 Num += 6
-                Wert1 += 0.5F
+                WeltX += 0.5F
             Next x
-            Wert2 += 0.5F
+            WeltZ += 0.5F
         Next y
 
     End Sub
 
     Private Sub MakeLinkeWand()
 
-        Dim Wert1 As Single     '+ X Welt
-        Dim Wert2 As Single     '+ Z Welt
+        Dim WeltX As Single
+        Dim WeltZ As Single
 
-        Wert1 = 0
-        Wert2 = 0
+        WeltX = 0
+        WeltZ = 0
 
         For y As Integer = 1 To 10
-            MYMK3D.MYDX.MakeSeitenRechteck(Wert1, 0, Wert2, 0.5, 1, ArrayBuffer, Num, False)
+            MYMK3D.MYDX.MakeSeitenRechteck(WeltX, 0, WeltZ, 0.5, 1, ArrayBuffer, Num, False)
             Num += 6
-            Wert2 += 0.5F
+            WeltZ += 0.5F
         Next y
 
     End Sub
     Private Sub MakeRechteWand()
 
-        Dim Wert1 As Single     '+ X Welt
-        Dim Wert2 As Single     '+ Z Welt
+        Dim WeltX As Single
+        Dim WeltZ As Single
 
-        Wert1 = 2.5
-        Wert2 = 0
+        WeltX = 2.5
+        WeltZ = 0
 
         For y As Integer = 1 To 10
-            MYMK3D.MYDX.MakeSeitenRechteck(Wert1, 0, Wert2, 0.5, 1, ArrayBuffer, Num, True)
+            MYMK3D.MYDX.MakeSeitenRechteck(WeltX, 0, WeltZ, 0.5, 1, ArrayBuffer, Num, True)
             Num += 6
-            Wert2 += 0.5F
+            WeltZ += 0.5F
         Next y
 
     End Sub
 
     Private Sub MakeHintereWand()
 
-        Dim Wert1 As Single     '+ X Welt
-        Dim Wert2 As Single     '+ Y Welt
+        Dim WeltX As Single
+        Dim WeltY As Single
 
-        Wert1 = 0
-        Wert2 = 0
+        WeltX = 0
+        WeltY = 0
 
         For y As Integer = 1 To 5
-            MYMK3D.MYDX.MakeBeschlagRechteck(Wert1, Wert2, 5, 0.5, 1, ArrayBuffer, Num, False)
+            MYMK3D.MYDX.MakeBeschlagRechteck(WeltX, WeltY, 5, 0.5, 1, ArrayBuffer, Num, False)
             Num += 6
-            Wert1 += 0.5F
+            WeltX += 0.5F
         Next y
 
     End Sub
     Private Sub MakeVordereWand()
 
-        Dim Wert1 As Single     '+ X Welt
-        Dim Wert2 As Single     '+ Y Welt
+        Dim WeltX As Single
+        Dim WeltY As Single
 
-        Wert1 = 0
-        Wert2 = 0
+        WeltX = 0
+        WeltY = 0
 
         For y As Integer = 1 To 5
-            MYMK3D.MYDX.MakeBeschlagRechteck(Wert1, Wert2, 0, 0.5, 1, ArrayBuffer, Num, True)
+            MYMK3D.MYDX.MakeBeschlagRechteck(WeltX, WeltY, 0, 0.5, 1, ArrayBuffer, Num, True)
             Num += 6
-            Wert1 += 0.5F
+            WeltX += 0.5F
         Next y
 
     End Sub
